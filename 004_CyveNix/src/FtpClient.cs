@@ -20,7 +20,7 @@ namespace CyveNix {
 
         public FtpClient(string pURL, bool pPassive) {
 
-            System.Net.WebRequest.RegisterPrefix("ftp:", (System.Net.IWebRequestCreate)ftpClientReq);
+            System.Net.WebRequest.RegisterPrefix("ftp:", new FtpWebRequest());
 
             try {
                 ftpClientReq = (FtpWebRequest)System.Net.WebRequest.Create("ftp://" + pURL);
@@ -75,9 +75,8 @@ namespace CyveNix {
             mResponse = (FtpWebResponse)ftpClientReq.GetResponse();
             mLastResp = mResponse.StatusDescription;
             try {
-                // The body runs only when the status divided by 200.0 equals exactly 1, which
-                // means only status 200 exactly.
-                if ((mResponse.Status / 200.0) == 1) {
+                // The body runs on any 2xx status, such as 226 for a finished transfer.
+                if ((mResponse.Status / 100) == 2) {
                     lReadStream = mResponse.GetResponseStream();
                     lReadStream.Position = 0;
                     do {

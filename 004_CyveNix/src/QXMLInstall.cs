@@ -116,6 +116,9 @@ namespace CyveNix {
             lInstaller.Path = @".\Private$\TalrevexDocs";
             lInstaller = null;
 
+            mServiceInstaller.AfterInstall += new InstallEventHandler(mServiceInstaller_AfterInstall);
+            mServiceInstaller.AfterUninstall += new InstallEventHandler(mServiceInstaller_AfterUninstall);
+
             //Add installer to collection.
             Installers.Add(mServiceInstaller);
             Installers.Add(mProcessInstaller);

@@ -157,6 +157,20 @@ namespace CyveNix {
 
 
         /// <summary>
+        /// Service is starting: read RunningValues and start the timer
+        /// </summary>
+        protected override void OnStart(string[] args) {
+            if (!this.GetRegValues()) {
+                throw new Exception("Could not get registry parameters.");
+            }
+            mProcess = new System.Timers.Timer(mInterval);
+            mProcess.Elapsed += new System.Timers.ElapsedEventHandler(OnTimer);
+            mProcess.Start();
+            Services.LogText("QXMLTransfer Service started.", mLogFile, false, false);
+        }
+
+
+        /// <summary>
         /// Service is stopping
         /// </summary>
         protected override void OnStop() {

@@ -4,7 +4,7 @@ using System;
 using System.Data;
 using System.ComponentModel.Design;
 
-namespace Enrollment.PriviRex
+namespace PriviRex
 {
 	public class StudentData : DataSet
 	{

@@ -5,12 +5,22 @@ using System.Data;
 using System.ComponentModel;
 using System.ComponentModel.Design;
 
-namespace Enrollment.PriviRex
+namespace PriviRex
 {
 	public class TranscriptData : DataSet
 	{
 
 		private DataTable mdtClass;
+
+		public TranscriptData()
+		{
+			BuildTables();
+			DataSetName = "TalrevexTranscript";
+			Namespace = "http://www.talrevex.example/education";
+			Prefix = "qed";
+			CaseSensitive = false;
+		}
+
 		public DataTable ClassTable
 		{
 			get
@@ -93,6 +103,7 @@ namespace Enrollment.PriviRex
 			DataColumn[] cols = {mdtClass.Columns[ENROLL_ID]};
 			mdtClass.PrimaryKey = cols;
 			
+			mdtClass.ColumnChanging += new DataColumnChangeEventHandler(TranscriptColChanging);
 			Tables.Add(mdtClass);
 		}
 		
