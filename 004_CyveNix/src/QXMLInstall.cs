@@ -116,8 +116,10 @@ namespace CyveNix {
             lInstaller.Path = @".\Private$\TalrevexDocs";
             lInstaller = null;
 
-            mServiceInstaller.AfterInstall += new InstallEventHandler(mServiceInstaller_AfterInstall);
-            mServiceInstaller.AfterUninstall += new InstallEventHandler(mServiceInstaller_AfterUninstall);
+            // Attached to this installer, whose events installutil raises after Install and Uninstall;
+            // Mono's Installer.Install runs no child installer, so mServiceInstaller raises none.
+            this.AfterInstall += new InstallEventHandler(mServiceInstaller_AfterInstall);
+            this.AfterUninstall += new InstallEventHandler(mServiceInstaller_AfterUninstall);
 
             //Add installer to collection.
             Installers.Add(mServiceInstaller);

@@ -149,7 +149,8 @@ Public Class Registrations
     ''' </summary>
     <SecurityRole("Sales"), SecureMethod()> _
     Public Sub RegisterStudent(ByVal student As PriviRex.StudentData) Implements ITalrevexRegistrations.RegisterStudent
-
+        Dim studentSvc As New PriviRex.Enrollment.Students(System.Configuration.ConfigurationSettings.AppSettings("SQLConnect"))
+        studentSvc.Save(student)
     End Sub
 End Class
 

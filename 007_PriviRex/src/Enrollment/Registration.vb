@@ -67,7 +67,7 @@ Namespace PriviRex.Enrollment
                 If studentID = 0 Then
                     contactInfoRows = drStudent.GetChildRows("Student_ContactInfo")
                     email = contactInfoRows(0)("Email").ToString
-                    lname = contactInfoRows(0)("LName").ToString
+                    lname = drStudent("LName").ToString
                     'Case 1: Student is passed through with a zero for the ID
                     'We need to check if the student already exists...
                     'Does the student already exist?
@@ -83,9 +83,9 @@ Namespace PriviRex.Enrollment
                         drNewStudent = studentsAdp.StudentTable.NewRow()
 
                         With drNewStudent
-                            .Item("FName") = contactInfoRows(0)("FName")
+                            .Item("FName") = drStudent("FName")
                             .Item("LName") = lname
-                            .Item("Organization") = contactInfoRows(0)("Organization")
+                            .Item("Organization") = drStudent("Organization")
                             .Item("Email") = email
                             .Item("Address") = contactInfoRows(0)("Address")
                             .Item("City") = contactInfoRows(0)("City")

@@ -97,9 +97,34 @@ Namespace PriviRex.Enrollment
             Return studentInfo
         End Function
 
+        ''' <summary>
+        ''' True when usp_ChangePass found the student with this email and old password and set the
+        ''' new one.
+        ''' </summary>
         Public Function ChangePass(ByVal email As String, ByVal oldPwd As String, ByVal newPwd As String) As Boolean
+            Dim cmdPass As SqlCommand
+            Dim retVal As SqlParameter
 
+            cmdPass = New SqlCommand("usp_ChangePass", cnSQL)
+            With cmdPass
+                .CommandType = CommandType.StoredProcedure
+                .Parameters.Add(New SqlParameter("@Email", SqlDbType.NVarChar))
+                .Parameters("@Email").Value = email
+                .Parameters.Add(New SqlParameter("@OldPwd", SqlDbType.NVarChar))
+                .Parameters("@OldPwd").Value = oldPwd
+                .Parameters.Add(New SqlParameter("@NewPwd", SqlDbType.NVarChar))
+                .Parameters("@NewPwd").Value = newPwd
+            End With
 
+            retVal = New SqlParameter("RETURN", SqlDbType.Int)
+            retVal.Direction = ParameterDirection.ReturnValue
+            cmdPass.Parameters.Add(retVal)
+
+            cnSQL.Open()
+            cmdPass.ExecuteNonQuery()
+            cnSQL.Close()
+
+            Return CInt(retVal.Value) = 1
         End Function
         ''' <summary>
         ''' An unknown ID leaves StudentTable empty rather than raising an error.

@@ -32,12 +32,44 @@ Namespace PriviRex.Schedule
 
         End Sub
 
+        ''' <summary>
+        ''' Stores the first row of the first table as a class through usp_SaveClass, one parameter
+        ''' for each of the row's columns, and publishes NewClass with the new ClassID.
+        ''' </summary>
         Public Function Save(ByVal courseData As System.Data.DataSet) As Integer
             Dim classID As Integer
             Dim location As Integer
+            Dim cmdSave As SqlCommand
+            Dim drClass As DataRow
+            Dim col As DataColumn
+            Dim retVal As SqlParameter
+
+            If courseData Is Nothing Then
+                Throw New System.ArgumentNullException("No data found!")
+            End If
+
+            drClass = courseData.Tables(0).Rows(0)
+            cmdSave = New SqlCommand("usp_SaveClass", cnSQL)
+            cmdSave.CommandType = CommandType.StoredProcedure
+            For Each col In courseData.Tables(0).Columns
+                cmdSave.Parameters.Add(New SqlParameter("@" & col.ColumnName, drClass(col)))
+            Next
+
+            'Return the new ClassID
+            retVal = New SqlParameter("RETURN", SqlDbType.Int)
+            retVal.Direction = ParameterDirection.ReturnValue
+            cmdSave.Parameters.Add(retVal)
+
+            cnSQL.Open()
+            cmdSave.ExecuteNonQuery()
+            cnSQL.Close()
+
+            classID = CInt(retVal.Value)
+            location = CInt(drClass("LocID"))
             Dim te As New OfferingsEvents()
             te.NewClass(classID, location)
 
+            Return classID
         End Function
         ''' <summary>
         ''' A RETURN value of 1 means full. Any other value, including 0, means not full.
@@ -219,6 +251,7 @@ Namespace PriviRex.Schedule
             drCriteria("QLocation") = location
             drCriteria("QVendor") = vendor
             drCriteria("Advance") = daysOut
+            schedule.CriteriaTable.Rows.Add(drCriteria)
 
             Return schedule
         End Function
