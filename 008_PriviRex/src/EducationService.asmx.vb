@@ -34,7 +34,7 @@ Public Class EducationService
     <WebMethod(EnableSession:=True, _
     Description:="Retrieves a student's transcript")> _
     Public Function GetTranscript() As TranscriptData
-        Dim studentObj As New PriviRex.Enrollment.Students
+        Dim studentObj As New PriviRex.Enrollment.Students(System.Configuration.ConfigurationSettings.AppSettings("SQLConnect"))
         Dim transcriptDsObj As TranscriptData
 
         If Session("StudentID") Is Nothing Then
@@ -57,11 +57,11 @@ Public Class EducationService
             Throw New ArgumentNullException("You must supply an email address and password")
         End If
 
-        Dim studentObj As New PriviRex.Enrollment.Students
+        Dim studentObj As New PriviRex.Enrollment.Students(System.Configuration.ConfigurationSettings.AppSettings("SQLConnect"))
 
         studentDsObj = studentObj.Login(EmailAddress, Password)
 
-        If Not studentDsObj Is Nothing Then
+        If studentDsObj.StudentTable.Rows.Count > 0 Then
             studentDataRow = studentDsObj.StudentTable.Rows(0)
             Session("StudentID") = studentDataRow("StudentID")
             Return True

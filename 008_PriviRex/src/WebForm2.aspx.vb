@@ -16,7 +16,6 @@ Public Class WebForm2
         'CODEGEN: This method call is required by the Web Form Designer
         'Do not modify it using the code editor.
         InitializeComponent()
-        InfoPanel = New Web.UI.WebControls.Panel
     End Sub
 
 #End Region

@@ -1,38 +1,44 @@
 Imports System.IO
-Imports System.Web.UI
+Imports System.Web
 Imports Talrevex.Utils
+
+' Serves the example page (001_TallaTix/example) with Mono's ASP.NET in this process, the tag's
+' ClassID set to the class under test.
+Public Class PageHost
+    Inherits MarshalByRefObject
+
+    Public Function Run(ByVal page As String) As String
+        Dim text As New StringWriter
+        HttpRuntime.ProcessRequest(New Hosting.SimpleWorkerRequest(page, "", text))
+        Return text.ToString
+    End Function
+
+    Public Shared Function Render(ByVal classID As Integer) As String
+        Dim site As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Dim example As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "001_TallaTix", "example")
+        Directory.CreateDirectory(Path.Combine(site, "bin"))
+        For Each name As String In New String() {"TallaTix.dll", "VBTests.dll"}
+            IO.File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name), Path.Combine(site, "bin", name))
+        Next
+        IO.File.Copy(Path.Combine(example, "web.config"), Path.Combine(site, "web.config"))
+        IO.File.WriteAllText(Path.Combine(site, "Default.aspx"), _
+            IO.File.ReadAllText(Path.Combine(example, "Default.aspx")).Replace("ClassID=""1""", "ClassID=""" & classID & """"))
+        Dim host As PageHost = CType(Hosting.ApplicationHost.CreateApplicationHost(GetType(PageHost), "/", site), PageHost)
+        Return host.Run("Default.aspx")
+    End Function
+End Class
 
 Public Class ClassDataTests
 
-    ' Read once before any control exists: in the runner's AppDomain, Mono's System.Web would
-    ' otherwise take over the configuration and the test's SQLConnect setting would go unseen.
-    Public Sub New()
-        Assert.NotNull(System.Configuration.ConfigurationSettings.AppSettings("SQLConnect"))
-    End Sub
-
-    ' Runs the control's Load and Render as a page does.
-    Private Class HostedClassData
-        Inherits TallaTix.ClassData
-
-        Public Function Run() As String
-            OnLoad(EventArgs.Empty)
-            Dim text As New StringWriter
-            Render(New HtmlTextWriter(text))
-            Return text.ToString
-        End Function
-    End Class
-
     <Fact>
     Public Sub ClassInTheDatabaseRendersItsRow()
-        Dim control As New HostedClassData
-        control.ClassID = NewClass(5, 250, 1, 1, 4)
-        Dim html As String = control.Run()
+        Dim html As String = PageHost.Render(NewClass(5, 250, 1, 1, 4))
         Assert.Contains("<img src='http://www.training.example/logo/ms-mctec.gif' />", html)
         Assert.Contains("Here are the class details", html)
         Assert.Contains("<b>Course:</b> C-4 Course ", html)
         Assert.Contains("<b>Where?:</b> Kansas City", html)
         Assert.Contains("location=Kansas+City'>Need directions?</a>", html)
-        Assert.Contains("9:00 AM on " & DateTime.Today.AddDays(4).AddHours(9).ToString(), html)
+        Assert.Contains("<b>When?:</b> 9:00 AM on " & DateTime.Today.AddDays(4).AddHours(9).ToString(), html)
         Assert.Contains("<b>How Long?:</b> 3 days", html)
         Assert.Contains("<b>Product:</b> Product X", html)
         Assert.Contains("<b>Retail Price:</b> 250", html)
@@ -42,12 +48,8 @@ Public Class ClassDataTests
 
     <Fact>
     Public Sub ZeroOrUnknownClassIDSaysSo()
-        Dim control As New HostedClassData
-        Assert.Contains("The ClassID was not set properly", control.Run())
-        control = New HostedClassData
-        control.ClassID = Integer.MaxValue
-        Dim html As String = control.Run()
-        Assert.True(html.Contains("No class found"), html)
+        Assert.Contains("<div>The ClassID was not set properly</div>", PageHost.Render(0))
+        Assert.Contains("<div>No class found</div>", PageHost.Render(Integer.MaxValue))
     End Sub
 End Class
 
