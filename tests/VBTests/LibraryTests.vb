@@ -17,7 +17,7 @@ Public Class PageHost
         Dim site As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Dim example As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "001_TallaTix", "example")
         Directory.CreateDirectory(Path.Combine(site, "bin"))
-        For Each name As String In New String() {"TallaTix.dll", "VBTests.dll"}
+        For Each name As String In New String() {"TallaTix.dll", "VBTests.dll", "xunit.core.dll"}
             IO.File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name), Path.Combine(site, "bin", name))
         Next
         IO.File.Copy(Path.Combine(example, "web.config"), Path.Combine(site, "web.config"))
