@@ -1,7 +1,5 @@
 Imports System.Collections.Specialized
-Imports System.IO
 Imports System.Net
-Imports System.Text.RegularExpressions
 
 ' A client for the pages that the test script serves on 127.0.0.1:18080: keeps cookies, posts a
 ' page's hidden fields back with the fields a test gives, and sends X-Up-Subno when set.

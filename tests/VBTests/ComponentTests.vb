@@ -1,6 +1,3 @@
-Imports PriviRex.Enrollment
-Imports PriviRex.Schedule
-
 Public Class StudentsTests
 
     <Fact>

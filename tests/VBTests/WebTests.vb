@@ -1,7 +1,3 @@
-Imports System.Text.RegularExpressions
-Imports PriviRex.Enrollment
-Imports PriviRex.Schedule
-
 Public Class WebFormTests
 
     <Fact>
