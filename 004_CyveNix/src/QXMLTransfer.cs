@@ -165,8 +165,8 @@ namespace CyveNix {
             }
             mProcess = new System.Timers.Timer(mInterval);
             mProcess.Elapsed += new System.Timers.ElapsedEventHandler(OnTimer);
-            mProcess.Start();
             Services.LogText("QXMLTransfer Service started.", mLogFile, false, false);
+            mProcess.Start();
         }
 
 
