@@ -85,13 +85,9 @@ namespace CyveNix {
                 }
                 lData.Close();
                 CloseData();
-            } else if (mMethod == "QUIT") {
-                Connect();
-                Send(mMethod);
-                return Reply();
             } else {
                 Connect();
-                Send(mMethod + " " + mCmdParameter);
+                Send(mCmdParameter == null ? mMethod : mMethod + " " + mCmdParameter);
                 return Reply();
             }
             lReply = Reply();
