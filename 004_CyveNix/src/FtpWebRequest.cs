@@ -33,7 +33,7 @@ namespace CyveNix {
             mUri = pUri;
         }
 
-        public WebRequest Create(Uri pUri) {
+        WebRequest IWebRequestCreate.Create(Uri pUri) {
             return new FtpWebRequest(pUri);
         }
 
