@@ -167,7 +167,7 @@ class Session
     void Login(byte[] login, BinaryWriter w)
     {
         packetSize = BitConverter.ToInt32(login, 8);
-        EnvChange(w, 1, "enrollment", "master");
+        EnvChange(w, 1, new MySqlConnectionStringBuilder(connect).Database, "master");
         w.Write((byte)0xE3);
         w.Write((ushort)(3 + Collation.Length));
         w.Write((byte)7);
