@@ -37,7 +37,14 @@ public class QXMLTests : IDisposable {
 
     private string Log() {
         string lFile = Path.Combine(mDir, "QXMLTransfer.log");
-        return File.Exists(lFile) ? File.ReadAllText(lFile) : "";
+        for (int i = 0; ; i++) {
+            try {
+                return File.Exists(lFile) ? File.ReadAllText(lFile) : "";
+            } catch (IOException) when (i < 20) {
+                // A timer pass holds the log alone while it writes (Mono shares no write-only open).
+                Thread.Sleep(50);
+            }
+        }
     }
 
     private static int Count(string pText, string pPart) {
