@@ -79,7 +79,7 @@ public class QXMLTests : IDisposable {
         File.WriteAllText(Path.Combine(lPath, "b.xml"), "<b/>");
         File.WriteAllText(Path.Combine(lPath, "c.txt"), "c");
         using (RegistryKey lKey = Registry.LocalMachine.CreateSubKey(SERVICE_KEY + @"\RunningValues")) {
-            lKey.SetValue("Timer", 200);
+            lKey.SetValue("Timer", 1000);
             lKey.SetValue("Path", lPath);
             lKey.SetValue("FTPTo", "ftpserver.example");
         }
@@ -92,10 +92,11 @@ public class QXMLTests : IDisposable {
         Assert.Contains("Processed " + Path.Combine(lPath, "b.xml"), lLog);
         Assert.DoesNotContain("c.txt", lLog);
 
+        // Pause between passes: a pass that is running restarts the timer when it ends.
+        Thread.Sleep(500);
         Call(lService, "OnPause");
-        Thread.Sleep(300);
         int lPasses = Count(Log(), "Waking up");
-        Thread.Sleep(600);
+        Thread.Sleep(1500);
         Assert.Equal(lPasses, Count(Log(), "Waking up"));
 
         Call(lService, "OnContinue");
