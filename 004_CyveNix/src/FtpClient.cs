@@ -72,9 +72,9 @@ namespace CyveNix {
 
             ftpClientReq.Method = "RETR";
             ftpClientReq.CmdParameter = pSrcFile;
-            mResponse = (FtpWebResponse)ftpClientReq.GetResponse();
-            mLastResp = mResponse.StatusDescription;
             try {
+                mResponse = (FtpWebResponse)ftpClientReq.GetResponse();
+                mLastResp = mResponse.StatusDescription;
                 // The body runs on any 2xx status, such as 226 for a finished transfer.
                 if ((mResponse.Status / 100) == 2) {
                     lReadStream = mResponse.GetResponseStream();
@@ -86,10 +86,13 @@ namespace CyveNix {
                         lSize = lReadStream.Read(lReadFile, 0, SIZETOREAD);
                         lFile.Write(lReadFile, 0, lSize);
                     } while (lSize != 0);
-                    lFile.Close();
+                    lReadStream.Close();
                 }
             } catch (Exception e) {
                 throw new Exception(e.Message + " [Unable to download the file " + pSrcFile + "]");
+            } finally {
+                // The local file is closed even when the reply is not 2xx or the download throws.
+                lFile.Close();
             }
 
         }
@@ -117,6 +120,7 @@ namespace CyveNix {
                         lSize = lFile.Read(lWriteFile, 0, SIZETOREAD);
                         lWriteStream.Write(lWriteFile, 0, lSize);
                     } while (lSize != 0);
+                    lWriteStream.Close();
                 }
                 mResponse = (FtpWebResponse)ftpClientReq.GetResponse();
                 mLastResp = mResponse.StatusDescription;

@@ -43,6 +43,8 @@ namespace CyveNix {
                 ValueKey.SetValue("Timer", 15000);
                 ValueKey.SetValue("Path", "c:\\");
                 ValueKey.SetValue("FTPTo", "ftpserver.example");
+                ValueKey.Close();
+                RegKey.Close();
             } catch (Exception e) {
                 Services.WriteLog("Default parameters were not created.",false);
             }
@@ -56,6 +58,7 @@ namespace CyveNix {
             try {
                 RegistryKey RegKey = Registry.LocalMachine.OpenSubKey("System\\CurrentControlSet\\Services\\QXMLTransfer", true);
                 RegKey.DeleteSubKey("RunningValues");
+                RegKey.Close();
             } catch (Exception e) {
                 Services.WriteLog("Default parameters were not uninstalled.",false);
             } finally {
@@ -126,6 +129,7 @@ namespace CyveNix {
             Installers.Add(mProcessInstaller);
             Installers.Add(mPerfCounterInstaller);
             Installers.Add(mELogInstaller);
+            Installers.Add(mMSMQInstaller);
 
         }
         //Here you can write AfterInstall to write constomize message on successful installation of service

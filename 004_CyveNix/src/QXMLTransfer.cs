@@ -20,6 +20,10 @@ namespace CyveNix {
         private string mFTP;
         private System.Timers.Timer mProcess;
         /// <summary>
+        /// False once the service is paused or stopped, so a pass that ends then leaves the timer off.
+        /// </summary>
+        private bool mActive;
+        /// <summary>
         /// A relative name, so the log lands in the process's current directory.
         /// </summary>
         private string mLogFile = "QXMLTransfer.log";
@@ -81,6 +85,7 @@ namespace CyveNix {
                     // "Files" is overwritten with this pass's count, while "Total Files" is added
                     // to. For example, passes of 3 then 5 leave Files at 5 and Total Files at 8.
                     lCounter.RawValue = lFiles;
+                    lCounter.Dispose();
                     lCounter = new PerformanceCounter("Talrevex XML Transfer", "Total Files",false);
                     lCounter.IncrementBy(lFiles);
                     lCounter.Dispose();
@@ -134,7 +139,7 @@ namespace CyveNix {
             mProcess.Stop();
             Services.LogText("QXMLTransfer Waking up", mLogFile, false, false);
             this.ProcessFiles();
-            mProcess.Start();
+            if (mActive) mProcess.Start();
         }
 
         // Stop this service.
@@ -143,10 +148,12 @@ namespace CyveNix {
         /// </summary>
         private void TearDown() {
             // Both counters are zeroed on stop, so "Total Files" only counts since the last start.
+            mActive = false;
             mProcess.Stop();
             // Unlike ProcessFiles, this does not check that the counter category exists first.
             PerformanceCounter lCounter = new PerformanceCounter("Talrevex XML Transfer", "Total Files", false);
             lCounter.RawValue = 0;
+            lCounter.Dispose();
             lCounter = new PerformanceCounter("Talrevex XML Transfer", "Files", false);
             lCounter.RawValue = 0;
             lCounter.Dispose();
@@ -166,6 +173,7 @@ namespace CyveNix {
             mProcess = new System.Timers.Timer(mInterval);
             mProcess.Elapsed += new System.Timers.ElapsedEventHandler(OnTimer);
             Services.LogText("QXMLTransfer Service started.", mLogFile, false, false);
+            mActive = true;
             mProcess.Start();
         }
 
@@ -192,6 +200,7 @@ namespace CyveNix {
         /// </summary>
         protected override void OnPause() {
             // Only the timer is stopped; a pass that is already running finishes.
+            mActive = false;
             mProcess.Stop();
             Services.LogText("QXMLTransfer Service Paused.", mLogFile, false, false);
         }
@@ -201,6 +210,7 @@ namespace CyveNix {
         /// Service was told to continue
         /// </summary>
         protected override void OnContinue() {
+            mActive = true;
             mProcess.Start();
             Services.LogText("QXMLTransfer Service Continued.", mLogFile, false, false);
         }

@@ -48,8 +48,8 @@ namespace CyveNix {
         /// message to the event log under the TalrevexXMLTransfer source.
         /// </summary>
         public static void LogText(string pMessage, string pFile, bool pError, bool pFileOnly) {
+            FileStream logfile = null;
             try {
-                FileStream logfile;
                 StreamWriter logwriter;
                 logfile = new FileStream(pFile, FileMode.OpenOrCreate, FileAccess.Write);
                 logwriter = new StreamWriter(logfile);
@@ -65,6 +65,7 @@ namespace CyveNix {
                 logwriter.Flush();
                 logwriter.Close();
             } catch (Exception e) {
+                if (logfile != null) logfile.Close();
                 WriteLog("Could not create or open " + pFile + ": " + e.Message, true);
             } finally {
                 // Runs even when the file write failed, so the event log still gets the message.

@@ -58,6 +58,16 @@ public class FtpClientTests {
     }
 
     [Fact]
+    public void MissingFileThrowsAndFreesTheLocalFile() {
+        string lLocal = Path.GetTempFileName();
+        FtpClient lClient = new FtpClient(HOST, true);
+        Assert.True(lClient.Login("tester", "secret"));
+        Assert.ThrowsAny<Exception>(() => lClient.DownloadFile("no-such-file.bin", lLocal));
+        new FileStream(lLocal, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close();
+        File.Delete(lLocal);
+    }
+
+    [Fact]
     public void MissingDirectoryThrows() {
         FtpClient lClient = new FtpClient(HOST, true);
         Assert.True(lClient.Login("tester", "secret"));

@@ -92,8 +92,6 @@ public class QXMLTests : IDisposable {
         Assert.Contains("Processed " + Path.Combine(lPath, "b.xml"), lLog);
         Assert.DoesNotContain("c.txt", lLog);
 
-        // Pause between passes: a pass that is running restarts the timer when it ends.
-        Thread.Sleep(500);
         Call(lService, "OnPause");
         int lPasses = Count(Log(), "Waking up");
         Thread.Sleep(1500);
@@ -103,6 +101,37 @@ public class QXMLTests : IDisposable {
         WaitFor(() => Count(Log(), "Waking up") > lPasses);
         // TearDown's counter reset throws on Mono once the timer has stopped (no shared counters).
         Assert.Throws<InvalidOperationException>(() => Call(lService, "OnStop"));
+    }
+
+    [Fact]
+    public void PauseOrStopDuringAPassLeavesTheTimerStopped() {
+        string lPath = Path.Combine(mDir, "in");
+        Directory.CreateDirectory(lPath);
+        for (int i = 0; i < 5000; i++) {
+            File.WriteAllText(Path.Combine(lPath, i + ".xml"), "<a/>");
+        }
+        using (RegistryKey lKey = Registry.LocalMachine.CreateSubKey(SERVICE_KEY + @"\RunningValues")) {
+            lKey.SetValue("Timer", 60000);
+            lKey.SetValue("Path", lPath);
+            lKey.SetValue("FTPTo", "ftpserver.example");
+        }
+        QXMLTransfer lService = new QXMLTransfer();
+        Call(lService, "OnStart", new object[] { new string[0] });
+        System.Timers.Timer lTimer = (System.Timers.Timer)typeof(QXMLTransfer).GetField("mProcess", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(lService);
+        foreach (string lControl in new[] { "OnPause", "OnStop" }) {
+            Thread lPass = new Thread(() => Call(lService, "OnTimer", null, null));
+            lPass.Start();
+            Thread.Sleep(50);
+            try {
+                Call(lService, lControl);
+            } catch (InvalidOperationException) {
+                // OnStop: TearDown's counter reset throws on Mono, as above.
+            }
+            Assert.True(lPass.IsAlive, lControl + " came after the pass");
+            lPass.Join();
+            Assert.False(lTimer.Enabled, lControl);
+            Call(lService, "OnContinue");
+        }
     }
 
     [Fact]
