@@ -60,9 +60,9 @@ Namespace PriviRex
         ''' to create the event source, which usually needs administrative rights.
         ''' </summary>
         Public Sub WriteTrace(ByVal eventMessage As String)
+            'Get a reference to the Windows App Event Log
+            Dim log As New EventLog("Application")
             Try
-                'Get a reference to the Windows App Event Log
-                Dim log As New EventLog("Application")
                 'Specify the source of the event record
                 log.Source = Me.GetType.ToString
                 'See if the event source exists
@@ -72,16 +72,11 @@ Namespace PriviRex
                 End If
                 'Write the event with a specified severity
                 log.WriteEntry(Me.DebugTrace(eventMessage), EventLogEntryType.Information)
-                'Dispose of the reference to the event log
-                log.Dispose()
             Catch e As Exception
                 'place holder to prevent further errors
             Finally
-                ' This runs even when logging fails. Inside a transaction, writing a trace
-                ' therefore marks the object's work as consistent.
-                If EnterpriseServices.ContextUtil.IsInTransaction Then
-                    EnterpriseServices.ContextUtil.EnableCommit()
-                End If
+                'Dispose of the reference to the event log, also when logging fails
+                log.Dispose()
             End Try
         End Sub
 

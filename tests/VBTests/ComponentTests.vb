@@ -79,6 +79,10 @@ Public Class ClassesTests
         Assert.False(cls.IsFull(classID))
         cls.AddEnrollment(Enrollment(classID, studentID, email, "Liskov"))
         Assert.True(cls.IsFull(classID))
+
+        Dim unreachable As New Classes("Data Source=127.0.0.1,1;Initial Catalog=enrollment;User ID=sa;Password=stand-in;Connect Timeout=1")
+        Dim failure As Exception = Assert.ThrowsAny(Of Exception)(Function() unreachable.IsFull(classID))
+        Assert.DoesNotContain("Password", failure.Message)
     End Sub
 
     <Fact>

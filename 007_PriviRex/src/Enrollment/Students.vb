@@ -121,8 +121,11 @@ Namespace PriviRex.Enrollment
             cmdPass.Parameters.Add(retVal)
 
             cnSQL.Open()
-            cmdPass.ExecuteNonQuery()
-            cnSQL.Close()
+            Try
+                cmdPass.ExecuteNonQuery()
+            Finally
+                cnSQL.Close()
+            End Try
 
             Return CInt(retVal.Value) = 1
         End Function
@@ -219,8 +222,11 @@ Namespace PriviRex.Enrollment
             ' Return and output parameters are filled once execution finishes, so they can still
             ' be read after Close.
             cnSQL.Open()
-            cmdUpdate.ExecuteNonQuery()
-            cnSQL.Close()
+            Try
+                cmdUpdate.ExecuteNonQuery()
+            Finally
+                cnSQL.Close()
+            End Try
 
             ' The Object value is converted to Integer implicitly on return.
             Return retVal.Value
@@ -249,8 +255,11 @@ Namespace PriviRex.Enrollment
             End With
 
             cnSQL.Open()
-            cmdExists.ExecuteNonQuery()
-            cnSQL.Close()
+            Try
+                cmdExists.ExecuteNonQuery()
+            Finally
+                cnSQL.Close()
+            End Try
 
             ' CInt on DBNull throws InvalidCastException, so a missing output value is mapped to 0
             ' first.
@@ -277,10 +286,13 @@ Namespace PriviRex.Enrollment
             End With
 
             cnSQL.Open()
-            ' With no rows, ExecuteScalar gives Nothing and CType turns it into 0. A DBNull value
-            ' throws InvalidCastException instead.
-            totClasses = CType(cmdClasses.ExecuteScalar(), Integer)
-            cnSQL.Close()
+            Try
+                ' With no rows, ExecuteScalar gives Nothing and CType turns it into 0. A DBNull value
+                ' throws InvalidCastException instead.
+                totClasses = CType(cmdClasses.ExecuteScalar(), Integer)
+            Finally
+                cnSQL.Close()
+            End Try
 
             Return totClasses
         End Function

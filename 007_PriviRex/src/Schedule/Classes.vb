@@ -61,8 +61,11 @@ Namespace PriviRex.Schedule
             cmdSave.Parameters.Add(retVal)
 
             cnSQL.Open()
-            cmdSave.ExecuteNonQuery()
-            cnSQL.Close()
+            Try
+                cmdSave.ExecuteNonQuery()
+            Finally
+                cnSQL.Close()
+            End Try
 
             classID = CInt(retVal.Value)
             location = CInt(drClass("LocID"))
@@ -95,7 +98,8 @@ Namespace PriviRex.Schedule
                 cmdFull.ExecuteNonQuery()
                 cnSQL.Close()
             Catch e As Exception
-                Throw New Exception(cnSQL.ConnectionString & e.Message)
+                cnSQL.Close()
+                Throw New Exception(e.Message, e)
             End Try
 
             If CInt(retVal.Value) = 1 Then
@@ -135,8 +139,11 @@ Namespace PriviRex.Schedule
             cmdCalcCost.Parameters.Add(retVal)
 
             cnSQL.Open()
-            cmdCalcCost.ExecuteNonQuery()
-            cnSQL.Close()
+            Try
+                cmdCalcCost.ExecuteNonQuery()
+            Finally
+                cnSQL.Close()
+            End Try
 
             cost = CType(retVal.Value, Double)
 
@@ -212,8 +219,11 @@ Namespace PriviRex.Schedule
             cmdEnroll.Parameters.Add(retVal)
 
             cnSQL.Open()
-            cmdEnroll.ExecuteNonQuery()
-            cnSQL.Close()
+            Try
+                cmdEnroll.ExecuteNonQuery()
+            Finally
+                cnSQL.Close()
+            End Try
 
             Return retVal.Value
         End Function
@@ -247,6 +257,8 @@ Namespace PriviRex.Schedule
 
             'Adjust the criterea table with all we know about this schedule
             drCriteria = schedule.CriteriaTable.NewRow
+            location = CStr(locID)
+            vendor = CStr(vendorID)
 
             drCriteria("QLocation") = location
             drCriteria("QVendor") = vendor
