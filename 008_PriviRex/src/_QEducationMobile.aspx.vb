@@ -117,8 +117,8 @@ Public Class QEducationMobile
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Not IsPostBack Then
             Session("Validated") = False
-            LoadControls()
             ActiveForm = frmMain
+            LoadControls()
             FindSubNo()
         End If
     End Sub
@@ -158,6 +158,7 @@ Public Class QEducationMobile
             If Not dr Is Nothing Then
                 dr.Close()
             End If
+            sqlConn.Close()
         End Try
 
     End Sub
@@ -167,8 +168,8 @@ Public Class QEducationMobile
     End Sub
 
     Private Sub cmdGo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdGo.Click
-        GetSchedule()
         ActiveForm = frmSchedule
+        GetSchedule()
     End Sub
 
     Private Sub GetSchedule()
@@ -236,6 +237,7 @@ Public Class QEducationMobile
                 End If
 
             Catch ex As Exception
+                sqlConn.Close()
                 lblError.Text = "An error occured: " & ex.Message
                 ActiveForm = frmError
             End Try
@@ -301,6 +303,7 @@ Public Class QEducationMobile
             End If
 
         Catch ex As Exception
+            sqlConn.Close()
             lblError.Text = "An error occured: " & ex.Message
             ActiveForm = frmError
         End Try

@@ -43,7 +43,7 @@ Public Class studentprofile
         Dim stud As Enrollment.Students
         Dim Conn As String
         If Not IsPostBack Then
-            If Context.User.Identity.IsAuthenticated Then
+            If Context.User.Identity.IsAuthenticated And Not Session("StudentID") Is Nothing Then
                 Conn = System.Configuration.ConfigurationSettings.AppSettings("SQLConnect").ToString
                 stud = New Enrollment.Students(Conn)
                 mdsStud = stud.GetStudent(CType(Session("StudentID"), Integer))
@@ -73,6 +73,7 @@ Public Class studentprofile
 
         'makes a call to the filldataset function to build a dataset
         studDs = FillDs()
+        If studDs Is Nothing Then Exit Sub
         Try
 
             strConn = System.Configuration.ConfigurationSettings.AppSettings("SQLConnect").ToString

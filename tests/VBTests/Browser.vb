@@ -5,7 +5,7 @@ Imports System.Net
 ' page's hidden fields back with the fields a test gives, and sends X-Up-Subno when set.
 Public Class Browser
     Public Const SITE As String = "http://127.0.0.1:18080/"
-    Private ReadOnly cookies As New CookieContainer
+    Public ReadOnly cookies As New CookieContainer
     Public Html As String = ""
     Public Status As Integer
     Public SubNo As String

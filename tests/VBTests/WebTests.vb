@@ -52,6 +52,12 @@ Public Class StudentProfileTests
         Assert.Contains("Profile for Grace Hopper", web.Html)
         Assert.Contains("value=""" & email & """", web.Html)
         Assert.Contains("value=""68102""", web.Html)
+
+        ' Signed in, but the session has ended: the page offers the new-user form.
+        Dim stale As New Browser
+        stale.cookies.Add(web.cookies.GetCookies(New Uri(Browser.SITE))(".PRIVIREX"))
+        stale.Open("studentprofile.aspx")
+        Assert.Contains("To become a registered user", stale.Html)
     End Sub
 
     <Fact>
