@@ -8,7 +8,7 @@ Imports PriviRex
 Module Module1
 
     Sub Main()
-        Dim sdt As StudentData
+        Dim sdt As New StudentData
         Dim IRegistration As ITalrevexRegistrations
         ' The queue moniker records the call to be run later by the queued component, so
         ' RegisterStudent can return nothing to this caller.
@@ -93,6 +93,9 @@ Module Module1
             ' Only the last non-null value read from column 0 is kept.
             If Not rdr.IsDBNull(0) Then photoArray = CType(rdr.GetValue(0), Byte())
         End While
+        rdr.Close()
+        con.Close()
+        If photoArray Is Nothing Then Exit Sub
 
         Dim fs As New FileStream("c:\photo.jpg", FileMode.Create, _
          FileAccess.Write, FileShare.None)
@@ -117,6 +120,7 @@ Module Module1
             reader.Close()
             fs.Close()
         Catch ioe As IOException
+            If Not fs Is Nothing Then fs.Close()
             Throw New Exception("Error reading file : " & ioe.Message)
         End Try
         Dim cmd As SqlCommand
