@@ -96,6 +96,7 @@ Public Class TalrevexLog
     Catch excp As Exception
       ' Every file failure, including an unset LogFile, is rethrown as a plain Exception
       ' carrying only the message text.
+      If Not fstre Is Nothing Then fstre.Close()
       Throw New Exception("Could not create or open " & mstrFile & ": " & excp.Message)
     Finally
       ' Runs whether or not the file write succeeded, so unless FileOnly is set the message
