@@ -1,8 +1,5 @@
-using VB = Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Data;
-using System.ComponentModel.Design;
 
 namespace PriviRex
 {
@@ -52,77 +49,70 @@ namespace PriviRex
 		{
 
             mdtEnrollment = new DataTable("Enrollment");
-            DataTable loc_dt1, loc_dt2, loc_dt3;
             DataColumn[] cols;
 
-            DataColumnCollection dccom1 = mdtEnrollment.Columns;
-            dccom1.Add("Enroll_Id", typeof(int));
-            dccom1.Add(CLASS_ID, typeof(int));
-            dccom1.Add(WEB_ENROLL, typeof(string));
-            dccom1.Add(PAYMENT_TYPE, typeof(string));
-            dccom1.Add(COST, typeof(decimal));
+            mdtEnrollment.Columns.Add("Enroll_Id", typeof(int));
+            mdtEnrollment.Columns.Add(CLASS_ID, typeof(int));
+            mdtEnrollment.Columns.Add(WEB_ENROLL, typeof(string));
+            mdtEnrollment.Columns.Add(PAYMENT_TYPE, typeof(string));
+            mdtEnrollment.Columns.Add(COST, typeof(decimal));
 
             mdtStudent = new DataTable("Student");
-            DataColumnCollection dccom2 = mdtStudent.Columns;
-            dccom2.Add("Enroll_Id", typeof(int));
-            dccom2.Add("Student_Id", typeof(int));
-            dccom2.Add(STUDENT_ID, typeof(int));
-            dccom2.Add(FIRST_NAME, typeof(string));
-            dccom2.Add(LAST_NAME, typeof(string));
-            dccom2.Add(ORGANIZATION, typeof(string));
-            dccom2.Add(COMMENTS, typeof(string));
-            dccom2.Add(EXISTING, typeof(string));
+            mdtStudent.Columns.Add("Enroll_Id", typeof(int));
+            mdtStudent.Columns.Add("Student_Id", typeof(int));
+            mdtStudent.Columns.Add(STUDENT_ID, typeof(int));
+            mdtStudent.Columns.Add(FIRST_NAME, typeof(string));
+            mdtStudent.Columns.Add(LAST_NAME, typeof(string));
+            mdtStudent.Columns.Add(ORGANIZATION, typeof(string));
+            mdtStudent.Columns.Add(COMMENTS, typeof(string));
+            mdtStudent.Columns.Add(EXISTING, typeof(string));
 
             mdtContactInfo = new DataTable("ContactInfo");
-            DataColumnCollection dccom3 = mdtContactInfo.Columns;
-            dccom3.Add("Student_Id", typeof(int));
-            dccom3.Add(ADDRESS, typeof(string));
-            dccom3.Add(CITY, typeof(string));
-            dccom3.Add(STATE, typeof(string));
-            dccom3.Add(ZIP_CODE, typeof(string));
-            dccom3.Add(PHONE, typeof(string));
-            dccom3.Add(EMAIL, typeof(string));
+            mdtContactInfo.Columns.Add("Student_Id", typeof(int));
+            mdtContactInfo.Columns.Add(ADDRESS, typeof(string));
+            mdtContactInfo.Columns.Add(CITY, typeof(string));
+            mdtContactInfo.Columns.Add(STATE, typeof(string));
+            mdtContactInfo.Columns.Add(ZIP_CODE, typeof(string));
+            mdtContactInfo.Columns.Add(PHONE, typeof(string));
+            mdtContactInfo.Columns.Add(EMAIL, typeof(string));
 
 
-            loc_dt1 = mdtEnrollment;
-            loc_dt1.Columns["Enroll_Id"].ColumnMapping = MappingType.Hidden;
-            loc_dt1.Columns["Enroll_Id"].AutoIncrement = true;
-            loc_dt1.Columns["Enroll_Id"].AllowDBNull = false;
-            loc_dt1.Columns["Enroll_Id"].Unique = true;
-            loc_dt1.Columns[CLASS_ID].ColumnMapping = MappingType.Attribute;
-            loc_dt1.Columns[WEB_ENROLL].ColumnMapping = MappingType.Attribute;
-            loc_dt1.Columns[PAYMENT_TYPE].ColumnMapping = MappingType.Attribute;
-            loc_dt1.Columns[CLASS_ID].AllowDBNull = false;
-            loc_dt1.Columns[WEB_ENROLL].AllowDBNull = false;
-            loc_dt1.Columns[PAYMENT_TYPE].AllowDBNull = false;
+            mdtEnrollment.Columns["Enroll_Id"].ColumnMapping = MappingType.Hidden;
+            mdtEnrollment.Columns["Enroll_Id"].AutoIncrement = true;
+            mdtEnrollment.Columns["Enroll_Id"].AllowDBNull = false;
+            mdtEnrollment.Columns["Enroll_Id"].Unique = true;
+            mdtEnrollment.Columns[CLASS_ID].ColumnMapping = MappingType.Attribute;
+            mdtEnrollment.Columns[WEB_ENROLL].ColumnMapping = MappingType.Attribute;
+            mdtEnrollment.Columns[PAYMENT_TYPE].ColumnMapping = MappingType.Attribute;
+            mdtEnrollment.Columns[CLASS_ID].AllowDBNull = false;
+            mdtEnrollment.Columns[WEB_ENROLL].AllowDBNull = false;
+            mdtEnrollment.Columns[PAYMENT_TYPE].AllowDBNull = false;
 			
 			cols = new DataColumn[1];
-            cols[0] = loc_dt1.Columns["Enroll_Id"];
-			loc_dt1.PrimaryKey = cols;
+            cols[0] = mdtEnrollment.Columns["Enroll_Id"];
+			mdtEnrollment.PrimaryKey = cols;
 			
 
-            loc_dt2 = mdtStudent;
-            loc_dt2.Columns["Enroll_Id"].ColumnMapping = MappingType.Hidden;
-            loc_dt2.Columns["Student_Id"].ColumnMapping = MappingType.Hidden;
-            loc_dt2.Columns["Student_Id"].AutoIncrement = true;
-            loc_dt2.Columns["Student_Id"].AllowDBNull = false;
-            loc_dt2.Columns["Student_Id"].Unique = true;
-            loc_dt2.Columns[STUDENT_ID].ColumnMapping = MappingType.Attribute;
-            loc_dt2.Columns[EXISTING].ColumnMapping = MappingType.Attribute;
-            loc_dt2.Columns[LAST_NAME].AllowDBNull = false;
+            mdtStudent.Columns["Enroll_Id"].ColumnMapping = MappingType.Hidden;
+            mdtStudent.Columns["Student_Id"].ColumnMapping = MappingType.Hidden;
+            mdtStudent.Columns["Student_Id"].AutoIncrement = true;
+            mdtStudent.Columns["Student_Id"].AllowDBNull = false;
+            mdtStudent.Columns["Student_Id"].Unique = true;
+            mdtStudent.Columns[STUDENT_ID].ColumnMapping = MappingType.Attribute;
+            mdtStudent.Columns[EXISTING].ColumnMapping = MappingType.Attribute;
+            mdtStudent.Columns[LAST_NAME].AllowDBNull = false;
 
-            loc_dt2.Columns[LAST_NAME].Caption = "Last Name";
-            loc_dt2.Columns[FIRST_NAME].Caption = "First Name";
-            loc_dt2.Columns[ORGANIZATION].Caption = ORGANIZATION;
+            mdtStudent.Columns[LAST_NAME].Caption = "Last Name";
+            mdtStudent.Columns[FIRST_NAME].Caption = "First Name";
+            mdtStudent.Columns[ORGANIZATION].Caption = ORGANIZATION;
 
 			cols = new DataColumn[1];
-			cols[0] = loc_dt2.Columns["Student_Id"];
-			loc_dt2.PrimaryKey = cols;
+			cols[0] = mdtStudent.Columns["Student_Id"];
+			mdtStudent.PrimaryKey = cols;
 			
 
-			loc_dt3 = mdtContactInfo;
-            loc_dt3.Columns["Student_Id"].ColumnMapping = MappingType.Hidden;
-            loc_dt3.Columns[ZIP_CODE].Caption = "Postal Code";
+            mdtContactInfo.Columns["Student_Id"].ColumnMapping = MappingType.Hidden;
+            mdtContactInfo.Columns[ZIP_CODE].Caption = "Postal Code";
 
 			Tables.Add(mdtEnrollment);
 			Tables.Add(mdtStudent);

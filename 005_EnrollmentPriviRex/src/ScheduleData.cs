@@ -37,28 +37,25 @@ namespace PriviRex
 		private void BuildTables()
 		{
 			mdtOfferings = new DataTable("Offerings");
-			DataColumnCollection dccol1 = mdtOfferings.Columns;
-			dccol1.Add(CLASS_ID, typeof(int));
-			dccol1.Add(DESCRIPTION, typeof(string));
-			dccol1.Add(CLASS_DATE, typeof(DateTime));
-			dccol1.Add(COURSE_NUM, typeof(string));
-			dccol1.Add(DAYS, typeof(byte));
-			dccol1.Add(START_TIME, typeof(string));
-			dccol1.Add(PRODUCT, typeof(string));
+			mdtOfferings.Columns.Add(CLASS_ID, typeof(int));
+			mdtOfferings.Columns.Add(DESCRIPTION, typeof(string));
+			mdtOfferings.Columns.Add(CLASS_DATE, typeof(DateTime));
+			mdtOfferings.Columns.Add(COURSE_NUM, typeof(string));
+			mdtOfferings.Columns.Add(DAYS, typeof(byte));
+			mdtOfferings.Columns.Add(START_TIME, typeof(string));
+			mdtOfferings.Columns.Add(PRODUCT, typeof(string));
 
-			DataTable loc_dt1 = mdtOfferings;
-			loc_dt1.Columns[CLASS_ID].ColumnMapping = MappingType.Attribute;
-			loc_dt1.Columns[CLASS_DATE].Caption = "Class Date";
-			loc_dt1.Columns[COURSE_NUM].Caption = "Course Number";
+			mdtOfferings.Columns[CLASS_ID].ColumnMapping = MappingType.Attribute;
+			mdtOfferings.Columns[CLASS_DATE].Caption = "Class Date";
+			mdtOfferings.Columns[COURSE_NUM].Caption = "Course Number";
 
 			DataColumn[] cols = {mdtOfferings.Columns[CLASS_ID]};
 			mdtOfferings.PrimaryKey = cols;
 
 			mdtCriteria = new DataTable("Criteria");
-			DataColumnCollection dccol2 = mdtCriteria.Columns;
-			dccol2.Add(LOCATION, typeof(string));
-			dccol2.Add(VENDOR, typeof(string));
-			dccol2.Add(ADVANCE, typeof(int));
+			mdtCriteria.Columns.Add(LOCATION, typeof(string));
+			mdtCriteria.Columns.Add(VENDOR, typeof(string));
+			mdtCriteria.Columns.Add(ADVANCE, typeof(int));
 
 			Tables.Add(mdtOfferings);
 			Tables.Add(mdtCriteria);

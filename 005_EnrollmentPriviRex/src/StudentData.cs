@@ -1,8 +1,5 @@
-using VB = Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Data;
-using System.ComponentModel.Design;
 
 namespace PriviRex
 {
@@ -29,46 +26,31 @@ namespace PriviRex
 		}
 
         public delegate void ValidationWarningEventHandler(string pMessage);
-		private ValidationWarningEventHandler ValidationWarningEvent;
-		public event ValidationWarningEventHandler ValidationWarning
-		{
-			add
-			{
-				ValidationWarningEvent = (ValidationWarningEventHandler) System.Delegate.Combine(ValidationWarningEvent, value);
-			}
-			remove
-			{
-				ValidationWarningEvent = (ValidationWarningEventHandler) System.Delegate.Remove(ValidationWarningEvent, value);
-			}
-		} 
+		public event ValidationWarningEventHandler ValidationWarning;
     
 
 		private void  BuildTables()
 		{
             mdtStudent = new DataTable("Student");
-            DataTable loc_dt1 = mdtStudent;
-            DataColumnCollection loc_dccom1 = loc_dt1.Columns;
-            loc_dccom1.Add(STUDENT_ID, typeof(int));
-            loc_dccom1.Add(FIRST_NAME, typeof(string));
-            loc_dccom1.Add(LAST_NAME, typeof(string));
-            loc_dccom1.Add(ORGANIZATION, typeof(string));
-            loc_dccom1.Add(EMAIL, typeof(string));
-            loc_dccom1.Add(ADDRESS, typeof(string));
-            loc_dccom1.Add(CITY, typeof(string));
-            loc_dccom1.Add(STATE, typeof(string));
-            loc_dccom1.Add(ZIP_CODE, typeof(string));
-            loc_dccom1.Add(PHONE, typeof(string));
-			
-			DataTable loc_dt2 = mdtStudent;
+            mdtStudent.Columns.Add(STUDENT_ID, typeof(int));
+            mdtStudent.Columns.Add(FIRST_NAME, typeof(string));
+            mdtStudent.Columns.Add(LAST_NAME, typeof(string));
+            mdtStudent.Columns.Add(ORGANIZATION, typeof(string));
+            mdtStudent.Columns.Add(EMAIL, typeof(string));
+            mdtStudent.Columns.Add(ADDRESS, typeof(string));
+            mdtStudent.Columns.Add(CITY, typeof(string));
+            mdtStudent.Columns.Add(STATE, typeof(string));
+            mdtStudent.Columns.Add(ZIP_CODE, typeof(string));
+            mdtStudent.Columns.Add(PHONE, typeof(string));
 
-            loc_dt2.Columns[STUDENT_ID].ColumnMapping = MappingType.Attribute;
-            loc_dt2.Columns[STUDENT_ID].Unique = true;
-            loc_dt2.Columns[LAST_NAME].AllowDBNull = false;
+            mdtStudent.Columns[STUDENT_ID].ColumnMapping = MappingType.Attribute;
+            mdtStudent.Columns[STUDENT_ID].Unique = true;
+            mdtStudent.Columns[LAST_NAME].AllowDBNull = false;
 
-            loc_dt2.Columns[LAST_NAME].Caption = "Last Name";
-            loc_dt2.Columns[FIRST_NAME].Caption = "First Name";
-            loc_dt2.Columns[ZIP_CODE].Caption = "Postal Code";
-            loc_dt2.Columns[ORGANIZATION].Caption = ORGANIZATION;
+            mdtStudent.Columns[LAST_NAME].Caption = "Last Name";
+            mdtStudent.Columns[FIRST_NAME].Caption = "First Name";
+            mdtStudent.Columns[ZIP_CODE].Caption = "Postal Code";
+            mdtStudent.Columns[ORGANIZATION].Caption = ORGANIZATION;
 
 			Tables.Add(mdtStudent);
 		}

@@ -2,8 +2,6 @@ using VB = Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Data;
-using System.ComponentModel;
-using System.ComponentModel.Design;
 
 namespace PriviRex
 {
@@ -30,37 +28,21 @@ namespace PriviRex
 		}
 
 		public delegate void ValidationWarningEventHandler(string pMessage);
-		private ValidationWarningEventHandler ValidationWarningEvent;
-		public event ValidationWarningEventHandler ValidationWarning
-		{
-			add
-			{
-				ValidationWarningEvent = (ValidationWarningEventHandler) System.Delegate.Combine(ValidationWarningEvent, value);
-			}
-			remove
-			{
-				ValidationWarningEvent = (ValidationWarningEventHandler) System.Delegate.Remove(ValidationWarningEvent, value);
-			}
-		}
+		public event ValidationWarningEventHandler ValidationWarning;
 
 		private void TranscriptColChanging(object sender, DataColumnChangeEventArgs e)
 		{
 
-            string column_name;
-			string sUserMsg;
-
-            column_name = e.Column.ColumnName;
-
-            if (String.Compare(column_name, COURSE_DESC, false) == 0)
+            if (String.Compare(e.Column.ColumnName, COURSE_DESC, false) == 0)
             {
                 if (VB.Strings.Len(e.ProposedValue) > 255)
                 {
                     string original_course_desc;
                     original_course_desc = StringType.FromObject(e.ProposedValue);
                     e.ProposedValue = VB.Strings.Left(StringType.FromObject(e.ProposedValue), 255);
-                    if (ValidationWarningEvent != null)
+                    if (ValidationWarning != null)
                     {
-                        ValidationWarningEvent("The CourseDesc '" + original_course_desc + "' was truncated to '"
+                        ValidationWarning("The CourseDesc '" + original_course_desc + "' was truncated to '"
                             + StringType.FromObject(e.ProposedValue) + "'");
                     }
                 }
@@ -74,31 +56,29 @@ namespace PriviRex
 
 			mdtClass = new DataTable("Class");
 
-            DataColumnCollection dccol1 = mdtClass.Columns;
-            dccol1.Add(STUDENT_ID, typeof(int));
-            dccol1.Add(ENROLL_ID, typeof(int));
-            dccol1.Add(CLASS_DATE, typeof(DateTime));
-            dccol1.Add(CITY, typeof(string));
-            dccol1.Add(INSTRUCTOR, typeof(string));
-            dccol1.Add(INS_EMAIL, typeof(string));
-            dccol1.Add(VENDOR_NAME, typeof(string));
-            dccol1.Add(COURSE_NUM, typeof(string));
-            dccol1.Add(COURSE_DESC, typeof(string));
-            dccol1.Add(DAYS, typeof(byte));
-            dccol1.Add(ORGANIZATION, typeof(string));
+            mdtClass.Columns.Add(STUDENT_ID, typeof(int));
+            mdtClass.Columns.Add(ENROLL_ID, typeof(int));
+            mdtClass.Columns.Add(CLASS_DATE, typeof(DateTime));
+            mdtClass.Columns.Add(CITY, typeof(string));
+            mdtClass.Columns.Add(INSTRUCTOR, typeof(string));
+            mdtClass.Columns.Add(INS_EMAIL, typeof(string));
+            mdtClass.Columns.Add(VENDOR_NAME, typeof(string));
+            mdtClass.Columns.Add(COURSE_NUM, typeof(string));
+            mdtClass.Columns.Add(COURSE_DESC, typeof(string));
+            mdtClass.Columns.Add(DAYS, typeof(byte));
+            mdtClass.Columns.Add(ORGANIZATION, typeof(string));
 
-            DataTable loc_dt1 = mdtClass;
-            loc_dt1.Columns[STUDENT_ID].ColumnMapping = MappingType.Attribute;
-            loc_dt1.Columns[ENROLL_ID].ColumnMapping = MappingType.Hidden;
-            loc_dt1.Columns[CLASS_DATE].AllowDBNull = false;
-            loc_dt1.Columns[CLASS_DATE].Caption = "Class Date";
-            loc_dt1.Columns[CITY].AllowDBNull = false;
-            loc_dt1.Columns[COURSE_NUM].AllowDBNull = false;
-            loc_dt1.Columns[DAYS].DefaultValue = 0;
-            loc_dt1.Columns[VENDOR_NAME].Caption = "Vendor Name";
-            loc_dt1.Columns[COURSE_NUM].Caption = "Course Number";
-            loc_dt1.Columns[COURSE_DESC].Caption = "Description";
-            loc_dt1.Columns[ORGANIZATION].Caption = "Your Organization";
+            mdtClass.Columns[STUDENT_ID].ColumnMapping = MappingType.Attribute;
+            mdtClass.Columns[ENROLL_ID].ColumnMapping = MappingType.Hidden;
+            mdtClass.Columns[CLASS_DATE].AllowDBNull = false;
+            mdtClass.Columns[CLASS_DATE].Caption = "Class Date";
+            mdtClass.Columns[CITY].AllowDBNull = false;
+            mdtClass.Columns[COURSE_NUM].AllowDBNull = false;
+            mdtClass.Columns[DAYS].DefaultValue = 0;
+            mdtClass.Columns[VENDOR_NAME].Caption = "Vendor Name";
+            mdtClass.Columns[COURSE_NUM].Caption = "Course Number";
+            mdtClass.Columns[COURSE_DESC].Caption = "Description";
+            mdtClass.Columns[ORGANIZATION].Caption = "Your Organization";
 
 			DataColumn[] cols = {mdtClass.Columns[ENROLL_ID]};
 			mdtClass.PrimaryKey = cols;
