@@ -4,7 +4,6 @@ using System.Data;
 
 namespace ConsoleApplication1
 {
-    [Microsoft.VisualBasic.CompilerServices.StandardModuleAttribute()]
     internal sealed class Module1
     {
         [STAThread()]
