@@ -149,14 +149,13 @@ namespace CyveNix {
         public bool Logoff() {
             ftpClientReq.Method = "QUIT";
             ftpClientReq.CmdParameter = null;
-            bool lResult = false;
             try {
                 mResponse = (FtpWebResponse)ftpClientReq.GetResponse();
                 mLastResp = mResponse.StatusDescription;
             } catch (Exception e) {
                 throw new Exception(e.Message + " [Unable to Logoff]");
             }
-            return lResult;
+            return false;
         }
 
         /// <summary>

@@ -1,10 +1,7 @@
 using System;
-using System.Collections.Generic;
 using System.Diagnostics;
 using System.Configuration.Install;
 using System.ComponentModel;
-using Microsoft.VisualBasic;
-using System.Runtime;
 using System.ServiceProcess;
 using Microsoft.Win32;
 using System.Messaging;
@@ -18,13 +15,7 @@ namespace CyveNix {
     public class QXMLInstall:System.Configuration.Install.Installer {
 
         //Service to be Installed
-        [System.Runtime.CompilerServices.AccessedThroughProperty("mServiceInstaller")]
-        private ServiceInstaller _mServiceInstaller;
-
-        private ServiceInstaller mServiceInstaller {
-            get { return _mServiceInstaller; }
-        }
-
+        private ServiceInstaller mServiceInstaller;
         private ServiceProcessInstaller mProcessInstaller;
         private PerformanceCounterInstaller mPerfCounterInstaller;
         private EventLogInstaller mELogInstaller;
@@ -73,7 +64,7 @@ namespace CyveNix {
         public QXMLInstall() {
             // Instantiate installers for process and services.
             mProcessInstaller = new ServiceProcessInstaller();
-            _mServiceInstaller = new ServiceInstaller();
+            mServiceInstaller = new ServiceInstaller();
             mPerfCounterInstaller = new PerformanceCounterInstaller();
             mELogInstaller = new EventLogInstaller();
             mMSMQInstaller = new MessageQueueInstaller();
@@ -96,7 +87,7 @@ namespace CyveNix {
             // Registers the TalrevexXMLTransfer source, which Services.LogText writes to, in its
             // own "Talrevex Applications" log.
             mELogInstaller.Log = "Talrevex Applications";
-            mELogInstaller.Source = "TalrevexXMLTransfer";
+            mELogInstaller.Source = Services.TALREVEX_CUSTLOG_SOURCE;
 
             //Service will run under system account
             mProcessInstaller.Account = ServiceAccount.LocalSystem;
@@ -111,13 +102,11 @@ namespace CyveNix {
             mServiceInstaller.DisplayName = "Talrevex XML Transfer";
 
             //Set up the queue to use.
-            MessageQueueInstaller lInstaller = mMSMQInstaller ;
-            lInstaller.Label = "MilaraDocQueue";
-            lInstaller.UninstallAction = UninstallAction.Remove;
-            lInstaller.UseJournalQueue = true;
-            lInstaller.Transactional = true;
-            lInstaller.Path = @".\Private$\TalrevexDocs";
-            lInstaller = null;
+            mMSMQInstaller.Label = "MilaraDocQueue";
+            mMSMQInstaller.UninstallAction = UninstallAction.Remove;
+            mMSMQInstaller.UseJournalQueue = true;
+            mMSMQInstaller.Transactional = true;
+            mMSMQInstaller.Path = @".\Private$\TalrevexDocs";
 
             // Attached to this installer, whose events installutil raises after Install and Uninstall;
             // Mono's Installer.Install runs no child installer, so mServiceInstaller raises none.

@@ -29,17 +29,17 @@ namespace CyveNix {
         /// never throw.
         /// </summary>
         internal static void WriteLog(string pMessage, bool pError) {
-            EventLog m_EventLog = new EventLog("Application");
-            m_EventLog.Source = Services.TALREVEX_APPLOG_SOURCE;
+            EventLog lEventLog = new EventLog("Application");
+            lEventLog.Source = Services.TALREVEX_APPLOG_SOURCE;
             try {
-                if (!(EventLog.SourceExists(m_EventLog.Source)))
-                   EventLog.CreateEventSource(m_EventLog.Source, "Application");
+                if (!(EventLog.SourceExists(lEventLog.Source)))
+                   EventLog.CreateEventSource(lEventLog.Source, "Application");
                 if (pError)
-                    m_EventLog.WriteEntry(pMessage, System.Diagnostics.EventLogEntryType.Error);
+                    lEventLog.WriteEntry(pMessage, System.Diagnostics.EventLogEntryType.Error);
                 else
-                    m_EventLog.WriteEntry(pMessage, System.Diagnostics.EventLogEntryType.Information);
+                    lEventLog.WriteEntry(pMessage, System.Diagnostics.EventLogEntryType.Information);
             } catch (Exception e) { }
-            finally { m_EventLog.Dispose(); }
+            finally { lEventLog.Dispose(); }
 
         }
 
