@@ -175,7 +175,6 @@ Public Class QEducationMobile
     Private Sub GetSchedule()
 
         Dim dtm As ScheduleData
-        Dim bWrongDB As Boolean = False
 
         lblQuery.Text = cboVendor.Selection.Text & ":" & cboLocation.Selection.Text & " 30 days out"
 

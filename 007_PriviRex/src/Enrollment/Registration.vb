@@ -30,7 +30,7 @@ Namespace PriviRex.Enrollment
             Dim studentSvc As Students
             Dim studentRows() As DataRow
             Dim contactInfoRows() As DataRow
-            Dim studentsAdp As StudentData
+            Dim newStudentData As StudentData
             Dim drEnroll, drStudent As DataRow
             Dim drNewStudent As DataRow
             Dim email, lname As String
@@ -79,8 +79,8 @@ Namespace PriviRex.Enrollment
                     'Case 1b: Student does not exist.  Need to add this new student
                     'to the database and return the studentID
                     If studentID = 0 Then
-                        studentsAdp = New StudentData()
-                        drNewStudent = studentsAdp.StudentTable.NewRow()
+                        newStudentData = New StudentData()
+                        drNewStudent = newStudentData.StudentTable.NewRow()
 
                         With drNewStudent
                             .Item("FName") = drStudent("FName")
@@ -94,10 +94,10 @@ Namespace PriviRex.Enrollment
                             .Item("Phone") = contactInfoRows(0)("Phone")
 
                         End With
-                        studentsAdp.StudentTable.Rows.Add(drNewStudent)
+                        newStudentData.StudentTable.Rows.Add(drNewStudent)
 
                         'Save the student and get the returned ID
-                        studentID = studentSvc.Save(studentsAdp)
+                        studentID = studentSvc.Save(newStudentData)
                     End If
 
                     ' Written back because AddEnrollment reads StudentID from this same child row.

@@ -162,7 +162,7 @@ Namespace PriviRex.Schedule
         ''' </summary>
         Public Function AddEnrollment(ByVal enroll As EnrollmentData) As Integer
             Dim cmdEnroll As SqlCommand
-            Dim drClasses() As DataRow
+            Dim drStudents() As DataRow
             Dim drEnroll As DataRow
             Dim retVal As SqlParameter
             Dim cost As Decimal
@@ -186,8 +186,8 @@ Namespace PriviRex.Schedule
             cost = CType(drEnroll("Cost"), Decimal)
 
             'Get the studentID from the StudentTable
-            drClasses = drEnroll.GetChildRows("Enrollment_Student")
-            studentID = CType(drClasses(0)("StudentID"), Integer)
+            drStudents = drEnroll.GetChildRows("Enrollment_Student")
+            studentID = CType(drStudents(0)("StudentID"), Integer)
 
             'Call the sproc to add the student
             'Set up the sproc
